@@ -45,9 +45,8 @@ Module Main
             Directory.CreateDirectory(dsSetting.Tables(0).Rows(0).Item("LogFolder").ToString)
         End If
         strLogFolder = dsSetting.Tables(0).Rows(0).Item("LogFolder").ToString
-        ' The log file name carries the start time to the second. "hh" is the 12-hour clock, with
-        ' no AM/PM marker.
-        objFile = New System.IO.StreamWriter((dsSetting.Tables(0).Rows(0).Item("LogFolder").ToString & "\EDI" & Now.ToString("yyyyMMddhhmmss") & ".txt"))
+        ' The log file name carries the start time to the second, on the 24-hour clock ("HH").
+        objFile = New System.IO.StreamWriter((dsSetting.Tables(0).Rows(0).Item("LogFolder").ToString & "\EDI" & Now.ToString("yyyyMMddHHmmss") & ".txt"))
 
 
         System.Console.Title = "EDI Processing Engine"
@@ -1660,7 +1659,8 @@ NextLoop:
                             iSectionNumber = iSectionNumber + 1
                         End If
                     Next
-                    iSectionNumber = iSectionNumber + 3
+                    ' The body's apostrophes already count its UNS+S, so only UNH and UNT are added.
+                    iSectionNumber = iSectionNumber + 2
 
                     strInvoiceContent = "UNA:+.? 'UNB+UNOZ:1+HITECHINDASIA:30+6430046780002:30+120314:1326+12345667890++INVOIC001+++UN'" & _
                                     "UNH+1+INVOIC:1:911:UN:++:" & strInvoiceContent

@@ -1,0 +1,30 @@
+''' <summary>Job 1: start, sign-in, FTP details and sign-out.</summary>
+Public Class StartTests
+
+    <Fact>
+    Public Sub RunSignsInVisitsEachStepAndSignsOut()
+        Using run As New ProgramRun()
+            Dim log = run.Run()
+            For Each stage In {"Loging Vantage", "Get EDI FTP Server information", "Process Soltelio Orders.", "Process PO Comfirm File.", "Process Delivery Note File.", "Process AR Invoice File.", "Logout Vantage"}
+                Assert.Contains(stage, log)
+            Next
+            Assert.DoesNotContain("Exception", log)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub IncompleteFtpDetailsLeaveEverythingUntouched()
+        Using run As New ProgramRun()
+            run.Edit(Sub(vantage) vantage.Element("Company").SetElementValue("ShortChar07", ""))
+            run.PutOrder("PO1.TXT", ProgramRun.OrderFile("PO1"))
+            Dim log = run.Run()
+            Assert.Contains("FTP information not set complete.", log)
+            Assert.DoesNotContain("Process Soltelio Orders.", log)
+            Assert.Contains("Logout Vantage", log)
+            Assert.Equal({"PO1.TXT"}, Directory.GetFileSystemEntries(run.FtpPath("inbound")).Select(Function(entry) Path.GetFileName(entry)))
+            Assert.Equal({"inbound"}, Directory.GetFileSystemEntries(run.FtpPath("")).Select(Function(entry) Path.GetFileName(entry)))
+            Assert.Empty(run.Rows("OrderHed"))
+        End Using
+    End Sub
+
+End Class
