@@ -15,8 +15,7 @@ Public Class DespatchAdviceTests
             run.Run()
 
             Assert.Equal({"Desadv_7.des"}, Directory.GetFiles(run.FtpPath("outbound")).Select(Function(entry) Path.GetFileName(entry)))
-            Dim sent = File.ReadAllText(run.FtpPath("outbound/Desadv_7.des"))
-            Assert.Equal(File.ReadAllText(Path.Combine(run.Folder, "Log", "Desadv_7.des")), sent)
+            Dim sent = run.Sent("Desadv_7.des")
             Assert.Equal("UNA:+.? 'UNB+UNOZ:1+HITECHINDASIA:30+6430046780002:30+120314:1326+12345667890++DESADV001+++UN'UNH+1+DESADV:D:00A:UN:++:" &
                          "'BGM+351+7++'DTM+137:" & Today.ToString("yyyyMMdd") & ":102'DTM+11:20270110:102'DTM+132:20270110:102" &
                          "'RFF+CR:CR-77'RFF+CO:PO1001'RFF+VN:1'RFF+AEL:7'NAD+BY+1111::9'NAD+IV+2222::9'NAD+SE+3333::9'NAD+DP+4444::9" &
@@ -26,10 +25,7 @@ Public Class DespatchAdviceTests
                          "'UNS+S'UNT+31+1'UNZ+1+12345667890'", sent)
             Assert.Equal({"SHIP|7"}, run.Rows("UD39").Select(Function(row) ProgramRun.Fields(row, "Key1", "Key2")))
 
-            File.Delete(run.FtpPath("outbound/Desadv_7.des"))
-            run.Run()
-            Assert.Empty(Directory.GetFiles(run.FtpPath("outbound")))
-            Assert.Single(run.Rows("UD39"))
+            run.AssertNothingSentAgain()
         End Using
     End Sub
 

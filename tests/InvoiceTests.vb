@@ -15,8 +15,7 @@ Public Class InvoiceTests
                         "<InvcDtl><InvoiceNum>901</InvoiceNum><InvoiceLine>1</InvoiceLine><OrderNum>1</OrderNum><OrderLine>1</OrderLine><XPartNum>C-100</XPartNum><OurShipQty>-2</OurShipQty><DocUnitPrice>12.50</DocUnitPrice></InvcDtl>")
             run.Run()
 
-            Dim sent = File.ReadAllText(run.FtpPath("outbound/Invoic_900.las"))
-            Assert.Equal(File.ReadAllText(Path.Combine(run.Folder, "Log", "Invoic_900.las")), sent)
+            Dim sent = run.Sent("Invoic_900.las")
             Assert.Equal("UNA:+.? 'UNB+UNOZ:1+HITECHINDASIA:30+6430046780002:30+120314:1326+12345667890++INVOIC001+++UN'UNH+1+INVOIC:1:911:UN:++:" &
                          "'BGM+380+900++'DTM+3:20270111:102'RFF+CR:CR-77'RFF+CO:PO1001'NAD+BY+1111::9'NAD+IV+2222::9'NAD+SE+3333::9'NAD+DP+4444::9" &
                          "'CUX+5:EUR'PAT+1'DTM+13:20270225:102'UNS+D" &
@@ -27,10 +26,7 @@ Public Class InvoiceTests
             Assert.Contains("'BGM+381+901++'DTM+3:20270112:102'", File.ReadAllText(run.FtpPath("outbound/Invoic_901.las")))
             Assert.Equal({"INVOICE|900", "INVOICE|901"}, run.Rows("UD39").Select(Function(row) ProgramRun.Fields(row, "Key1", "Key2")).OrderBy(Function(key) key))
 
-            Array.ForEach(Directory.GetFiles(run.FtpPath("outbound")), AddressOf File.Delete)
-            run.Run()
-            Assert.Empty(Directory.GetFiles(run.FtpPath("outbound")))
-            Assert.Equal(2, run.Rows("UD39").Count)
+            run.AssertNothingSentAgain()
         End Using
     End Sub
 

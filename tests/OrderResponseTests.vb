@@ -12,8 +12,7 @@ Public Class OrderResponseTests
             run.ImportOrder("PO1002")
 
             Assert.Equal({"Ordrsp_1.txt"}, Directory.GetFiles(run.FtpPath("outbound")).Select(Function(entry) Path.GetFileName(entry)))
-            Dim sent = File.ReadAllText(run.FtpPath("outbound/Ordrsp_1.txt"))
-            Assert.Equal(File.ReadAllText(Path.Combine(run.Folder, "Log", "Ordrsp_1.txt")), sent)
+            Dim sent = run.Sent("Ordrsp_1.txt")
             Assert.Equal("UNA:+.? 'UNB+UNOZ:1+HITECHINDASIA:30+6430046780002:30+120314:1326+12345667890++ORDRSP001+++UN'UNH+1+ORDRSP:1:911:UN:++:" &
                          "'BGM+231+1++'DTM+137:" & Today.ToString("yyyyMMdd") & ":102'RFF+CR:CR-77'RFF+CO:PO1001" &
                          "'NAD+BY+1111::9'NAD+IV+2222::9'NAD+SE+3333::9'NAD+DP+4444::9'CUX+5:EUR'UNS+D" &
@@ -22,10 +21,7 @@ Public Class OrderResponseTests
                          "'UNS+S'UNT+25+1'UNZ+1+12345667890'", sent)
             Assert.Equal({"ORDER|1"}, run.Rows("UD39").Select(Function(row) ProgramRun.Fields(row, "Key1", "Key2")))
 
-            File.Delete(run.FtpPath("outbound/Ordrsp_1.txt"))
-            run.Run()
-            Assert.Empty(Directory.GetFiles(run.FtpPath("outbound")))
-            Assert.Single(run.Rows("UD39"))
+            run.AssertNothingSentAgain()
         End Using
     End Sub
 

@@ -12,16 +12,20 @@ Public NotInheritable Class ProgramRun
     Private ReadOnly FtpServer As Process
 
     Public Sub New()
-        Dim built = Path.Combine(AppContext.BaseDirectory, "..", "..", "..", "..", "src", "bin", New DirectoryInfo(AppContext.BaseDirectory).Parent.Name, "net48")
+        ' The exe and its assemblies come from the build; the settings and the sample data from the
+        ' sources, as a run by hand in the build folder may have changed the copies there.
+        Dim sources = Path.Combine(AppContext.BaseDirectory, "..", "..", "..", "..")
+        Dim built = Path.Combine(sources, "src", "bin", New DirectoryInfo(AppContext.BaseDirectory).Parent.Name, "net48")
         Directory.CreateDirectory(FtpPath("inbound"))
-        For Each builtFile In Directory.GetFiles(built)
+        For Each builtFile In Directory.GetFiles(built).Where(Function(name) Not name.EndsWith(".xml"))
             File.Copy(builtFile, Path.Combine(Folder, Path.GetFileName(builtFile)))
         Next
+        File.Copy(Path.Combine(sources, "src", "EDISetting.xml"), Path.Combine(Folder, "EDISetting.xml"))
         Dim listener As New TcpListener(IPAddress.Loopback, 0)
         listener.Start()
         Dim port = CType(listener.LocalEndpoint, IPEndPoint).Port
         listener.Stop()
-        Edit(Sub(vantage) vantage.Element("Company").Elements().Where(Function(field) field.Value = "127.0.0.1:2121").ToList().ForEach(Sub(field) field.Value = "127.0.0.1:" & port))
+        File.WriteAllText(Path.Combine(Folder, "Vantage.xml"), File.ReadAllText(Path.Combine(sources, "stubs", "Epicor", "Vantage.xml")).Replace("127.0.0.1:2121", "127.0.0.1:" & port))
         FtpServer = Process.Start(New ProcessStartInfo("/usr/bin/python3", $"-m pyftpdlib -i 127.0.0.1 -p {port} -w -d ""{FtpPath("")}"" -u edi -P edi") With {.RedirectStandardError = True})
         FtpServer.BeginErrorReadLine()
         For tries = 1 To 100
@@ -90,6 +94,22 @@ Public NotInheritable Class ProgramRun
     Public Sub ImportOrder(ByVal po As String)
         PutOrder(po & ".TXT", OrderFile(po))
         Run()
+    End Sub
+
+    ''' <summary>A document in the outbound folder, checked to be the same as the copy in the log folder.</summary>
+    Public Function Sent(ByVal name As String) As String
+        Dim text = File.ReadAllText(FtpPath("outbound/" & name))
+        Assert.Equal(File.ReadAllText(Path.Combine(Folder, "Log", name)), text)
+        Return text
+    End Function
+
+    ''' <summary>Empties the outbound folder, runs again and checks that nothing is sent or marked again.</summary>
+    Public Sub AssertNothingSentAgain()
+        Dim marks = Rows("UD39").Count
+        Array.ForEach(Directory.GetFiles(FtpPath("outbound")), AddressOf File.Delete)
+        Run()
+        Assert.Empty(Directory.GetFiles(FtpPath("outbound")))
+        Assert.Equal(marks, Rows("UD39").Count)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -27,4 +27,15 @@ Public Class StartTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub FtpErrorIsLoggedAndEndsTheRemainingSteps()
+        Using run As New ProgramRun()
+            Directory.Delete(run.FtpPath("inbound"))
+            Dim log = run.Run()
+            Assert.Contains("System.Net.WebException", log)
+            Assert.DoesNotContain("Process PO Comfirm File.", log)
+            Assert.Contains("Logout Vantage", log)
+        End Using
+    End Sub
+
 End Class
