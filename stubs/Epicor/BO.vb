@@ -176,7 +176,7 @@ Namespace Epicor.Mfg.BO
         Public Sub Update(ByVal ds As UD39DataSet)
             Dim stored = Pool.Data.Tables("UD39")
             For Each row As DataRow In ds.Tables("UD39").Rows
-                For Each old In stored.Select("Key1 = '" & row("Key1").ToString.Replace("'", "''") & "' And Key2 = '" & row("Key2").ToString.Replace("'", "''") & "'")
+                For Each old In Pool.Rows("UD39", row("Key1"), row("Key2"))
                     stored.Rows.Remove(old)
                 Next
                 stored.ImportRow(row)

@@ -83,10 +83,11 @@ Namespace Epicor.Mfg.Core
             Return table
         End Function
 
-        ''' <summary>The stored rows whose first column is the key, ordered by their first two columns.</summary>
-        Friend Function Rows(ByVal tableName As String, ByVal key As Object) As DataRow()
+        ''' <summary>The stored rows whose first columns hold the keys, ordered by their first two columns.</summary>
+        Friend Function Rows(ByVal tableName As String, ByVal ParamArray keys As Object()) As DataRow()
             Dim table = Data.Tables(tableName)
-            Return table.Select(table.Columns(0).ColumnName & " = '" & key.ToString.Replace("'", "''") & "'", table.Columns(0).ColumnName & ", " & table.Columns(1).ColumnName)
+            Dim filter = String.Join(" And ", keys.Select(Function(key, i) table.Columns(i).ColumnName & " = '" & key.ToString.Replace("'", "''") & "'"))
+            Return table.Select(filter, table.Columns(0).ColumnName & ", " & table.Columns(1).ColumnName)
         End Function
 
         Friend Sub Save()
