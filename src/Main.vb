@@ -130,8 +130,10 @@ Module Main
 
         strMessage = "Logout Vantage ... "
         WriteLine(strMessage)
-        newSession.OnSessionClosing()
-        newSession.Dispose()
+        If newSession IsNot Nothing Then
+            newSession.OnSessionClosing()
+            newSession.Dispose()
+        End If
 
         Console.BackgroundColor = ConsoleColor.Red
         Console.SetCursorPosition(strMessage.Length + 20, iRow + 1)
@@ -515,6 +517,8 @@ NotSetFTPDetail:
                                         ' GoTo NextFile skips both the move to ErrorBackup and the
                                         ' move to Backup, so the file stays in the inbound folder.
                                         ' The checks below that jump the same way behave alike.
+                                        fileReader.Close()
+                                        ErrWrite.Close()
                                         GoTo NextFile
                                     End If
                                     arrList_OrderLine.Add(strValue)
@@ -586,6 +590,8 @@ NotSetFTPDetail:
                                         bOrdersEror = True
                                         WriteLine("Error: Order Qty '" & strValue & "' not is a numeric.")
                                         ErrWrite.WriteLine("Error: Order Qty '" & strValue & "' not is a numeric.")
+                                        fileReader.Close()
+                                        ErrWrite.Close()
                                         GoTo NextFile
                                     End If
 
@@ -623,6 +629,8 @@ NotSetFTPDetail:
                                             bOrdersEror = True
                                             WriteLine("Error: Order Line delivery date '" & strValue & "' not is a vaild date.")
                                             ErrWrite.WriteLine("Error: Order Line delivery date '" & strValue & "' not is a vaild date.")
+                                            fileReader.Close()
+                                            ErrWrite.Close()
                                             GoTo NextFile
                                         End If
 
@@ -651,6 +659,8 @@ NotSetFTPDetail:
                                         bOrdersEror = True
                                         WriteLine("Error: Order Line Amount '" & strValue & "' not is a numeric.")
                                         ErrWrite.WriteLine("Error: Order Line Amount '" & strValue & "' not is a numeric.")
+                                        fileReader.Close()
+                                        ErrWrite.Close()
                                         GoTo NextFile
                                     End If
                                     arrList_OrderLine_Amount.Add(strValue)
@@ -671,6 +681,8 @@ NotSetFTPDetail:
                                         bOrdersEror = True
                                         WriteLine("Error: Order Line Price '" & strValue & "' not is a numeric.")
                                         ErrWrite.WriteLine("Error: Order Line Price '" & strValue & "' not is a numeric.")
+                                        fileReader.Close()
+                                        ErrWrite.Close()
                                         GoTo NextFile
                                     End If
 
@@ -875,7 +887,7 @@ NotSetFTPDetail:
                                     ' A newly created order is deleted on failure, so no partial
                                     ' order remains; an existing order keeps whatever was already
                                     ' saved. OrderNum <> 0 shows that the header had been saved.
-                                    If bNewOrder And OrderEntryDs.Tables("OrderHed").Rows(0).Item("OrderNum") <> 0 Then
+                                    If bNewOrder AndAlso OrderEntryDs.Tables("OrderHed").Rows(0).Item("OrderNum") <> 0 Then
                                         OrderEntry.DeleteByID(OrderEntryDs.Tables("OrderHed").Rows(0).Item("OrderNum"))
                                     End If
                                     WriteLine("Error: " & ex.ToString)
@@ -890,6 +902,8 @@ NotSetFTPDetail:
                         Loop
                         fileReader.Close()
                         fileReader.Dispose()
+                        ErrWrite.Close()
+                        ErrWrite.Dispose()
                         If bOrdersEror = True Then
                             ftpSoltelio.Delete(strFiles(j))
                             If Not ftpSoltelio.GotoDirectory(strSoltelio_FTPFolder & "/ErrorBackup", True) Then
@@ -1103,12 +1117,17 @@ NextFile:
                     outFile.Dispose()
 
                     ' If the outbound folder cannot be entered, it is created and entered again.
-                    ' The upload happens only if both succeed.
+                    ' The upload happens only if both succeed; otherwise the order is not marked
+                    ' as sent, so the next run tries again.
                     If ftpWeltaZo.GotoDirectory(strHIT_FTPFolder, True) = False Then
                         If ftpWeltaZo.MakeDir(strHIT_FTPFolder) = True Then
                             If ftpWeltaZo.GotoDirectory(strHIT_FTPFolder, True) = True Then
                                 ftpWeltaZo.Upload(System.Environment.CurrentDirectory & "\" & strLogFolder & "\Ordrsp_" & OrderNumberDs.Tables(0).Rows(j).Item("OrderNum") & ".txt")
+                            Else
+                                GoTo NextLoop
                             End If
+                        Else
+                            GoTo NextLoop
                         End If
 
                     Else
@@ -1127,6 +1146,7 @@ NextFile:
 
                 End If
 
+NextLoop:
             Next
             Write("", False)
             strMessage = "Logout FTP Server ... "
@@ -1346,6 +1366,7 @@ NextFile:
                     Next
 
                     If bOrdersEror = True Then
+                        outFile.Close()
                         GoTo NextLoop
                     End If
 
@@ -1373,7 +1394,11 @@ NextFile:
                         If ftpWeltaZo.MakeDir(strHIT_FTPFolder) = True Then
                             If ftpWeltaZo.GotoDirectory(strHIT_FTPFolder, True) = True Then
                                 ftpWeltaZo.Upload(System.Environment.CurrentDirectory & "\" & strLogFolder & "\Desadv_" & CustShipNumberDs.Tables(0).Rows(i).Item("PackNum") & ".des")
+                            Else
+                                GoTo NextLoop
                             End If
+                        Else
+                            GoTo NextLoop
                         End If
 
                     Else
@@ -1649,6 +1674,7 @@ NextLoop:
                     Next
 
                     If bOrdersEror = True Then
+                        outFile.Close()
                         GoTo NextLoop
                     End If
 
@@ -1677,7 +1703,11 @@ NextLoop:
                         If ftpWeltaZo.MakeDir(strHIT_FTPFolder) = True Then
                             If ftpWeltaZo.GotoDirectory(strHIT_FTPFolder, True) = True Then
                                 ftpWeltaZo.Upload(System.Environment.CurrentDirectory & "\" & strLogFolder & "\Invoic_" & InvoiceNumberDs.Tables(0).Rows(i).Item("InvoiceNum") & ".las")
+                            Else
+                                GoTo NextLoop
                             End If
+                        Else
+                            GoTo NextLoop
                         End If
 
                     Else

@@ -12,6 +12,7 @@ Public Class DespatchAdviceTests
                         "<OrderDtl><OrderNum>50</OrderNum><OrderLine>1</OrderLine><PartNum>P-100</PartNum></OrderDtl>" &
                         "<ShipHead><PackNum>8</PackNum><CustNum>1</CustNum><ShipDate>2027-01-10T00:00:00</ShipDate><ReadyToInvoice>true</ReadyToInvoice><CheckBox01>true</CheckBox01></ShipHead>" &
                         "<ShipDtl><PackNum>8</PackNum><PackLine>1</PackLine><OrderNum>50</OrderNum><OrderLine>1</OrderLine><OurInventoryShipQty>5</OurInventoryShipQty></ShipDtl>")
+            run.AssertNothingMarkedWithoutOutboundFolder()
             run.Run()
 
             Assert.Equal({"Desadv_7.des"}, Directory.GetFiles(run.FtpPath("outbound")).Select(Function(entry) Path.GetFileName(entry)))

@@ -13,6 +13,7 @@ Public Class InvoiceTests
                         "<InvcTax><InvoiceNum>900</InvoiceNum><InvoiceLine>2</InvoiceLine><Percent>20</Percent><DocTaxAmt>16</DocTaxAmt></InvcTax>" &
                         "<InvcHead><InvoiceNum>901</InvoiceNum><CustNum>1</CustNum><Posted>true</Posted><CheckBox01>true</CheckBox01><CreditMemo>true</CreditMemo><InvoiceDate>2027-01-12T00:00:00</InvoiceDate><DueDate>2027-01-12T00:00:00</DueDate></InvcHead>" &
                         "<InvcDtl><InvoiceNum>901</InvoiceNum><InvoiceLine>1</InvoiceLine><OrderNum>1</OrderNum><OrderLine>1</OrderLine><XPartNum>C-100</XPartNum><OurShipQty>-2</OurShipQty><DocUnitPrice>12.50</DocUnitPrice></InvcDtl>")
+            run.AssertNothingMarkedWithoutOutboundFolder()
             run.Run()
 
             Dim sent = run.Sent("Invoic_900.las")

@@ -9,6 +9,7 @@ Public Class OrderResponseTests
                          vantage.Element("OrderHed").SetElementValue("EDIReady", "true")
                          vantage.Element("OrderDtl").SetElementValue("SellingQuantity", "90")
                      End Sub)
+            run.AssertNothingMarkedWithoutOutboundFolder()
             run.ImportOrder("PO1002")
 
             Assert.Equal({"Ordrsp_1.txt"}, Directory.GetFiles(run.FtpPath("outbound")).Select(Function(entry) Path.GetFileName(entry)))

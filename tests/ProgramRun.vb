@@ -103,6 +103,17 @@ Public NotInheritable Class ProgramRun
         Return text
     End Function
 
+    ''' <summary>
+    ''' Runs with an outbound folder that can be neither entered nor created, and checks that
+    ''' nothing is marked as sent, so the next run sends it.
+    ''' </summary>
+    Public Sub AssertNothingMarkedWithoutOutboundFolder()
+        Edit(Sub(vantage) vantage.Element("Company").SetElementValue("ShortChar04", "missing/outbound"))
+        Run()
+        Assert.Empty(Rows("UD39"))
+        Edit(Sub(vantage) vantage.Element("Company").SetElementValue("ShortChar04", "outbound"))
+    End Sub
+
     ''' <summary>Empties the outbound folder, runs again and checks that nothing is sent or marked again.</summary>
     Public Sub AssertNothingSentAgain()
         Dim marks = Rows("UD39").Count

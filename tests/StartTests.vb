@@ -28,6 +28,16 @@ Public Class StartTests
     End Sub
 
     <Fact>
+    Public Sub FailedSignInIsLoggedAndTheRunEnds()
+        Using run As New ProgramRun()
+            File.Delete(Path.Combine(run.Folder, "Vantage.xml"))
+            Dim log = run.Run()
+            Assert.Contains("Logout Vantage", log)
+            Assert.DoesNotContain("Get EDI FTP Server information", log)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub FtpErrorIsLoggedAndEndsTheRemainingSteps()
         Using run As New ProgramRun()
             Directory.Delete(run.FtpPath("inbound"))
