@@ -1,4 +1,4 @@
-''' <summary>Job 4: a pack ready to invoice goes out as DESADV, once.</summary>
+''' <summary>A pack ready to invoice goes out as DESADV, once.</summary>
 Public Class DespatchAdviceTests
 
     <Fact>

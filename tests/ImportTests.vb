@@ -1,4 +1,4 @@
-''' <summary>Job 2: order files from the inbound FTP folder become sales orders.</summary>
+''' <summary>Order files from the inbound FTP folder become sales orders.</summary>
 Public Class ImportTests
 
     <Fact>

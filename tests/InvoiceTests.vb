@@ -1,4 +1,4 @@
-''' <summary>Job 5: a posted invoice goes out as INVOIC, once; a credit memo as BGM+381.</summary>
+''' <summary>A posted invoice goes out as INVOIC, once; a credit memo as BGM+381.</summary>
 Public Class InvoiceTests
 
     <Fact>

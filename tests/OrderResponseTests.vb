@@ -1,4 +1,4 @@
-''' <summary>Job 3: an order set EDIReady in the ERP goes back as ORDRSP, once.</summary>
+''' <summary>An order set EDIReady in the ERP goes back as ORDRSP, once.</summary>
 Public Class OrderResponseTests
 
     <Fact>

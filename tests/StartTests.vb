@@ -1,4 +1,4 @@
-''' <summary>Job 1: start, sign-in, FTP details and sign-out.</summary>
+''' <summary>Start, sign-in, FTP details and sign-out.</summary>
 Public Class StartTests
 
     <Fact>
