@@ -271,11 +271,11 @@ NotSetFTPDetail:
             ' This first pass only counts the files for the "n / total" progress text. Its filter
             ' must stay identical to the one in the loop below, or the count will not line up.
             For j = 0 To strFiles.Count - 1
-                If Not strFiles(j).ToString = "" Then
+                If Not strFiles(j) = "" Then
                     ' Only names containing ".TXT" after the first character, in any case, and
                     ' passing IsLocalFileName are taken. The test is containment, so "a.txt.bak"
                     ' is included as well.
-                    If strFiles(j).ToString.ToUpper.IndexOf(".TXT") > 0 AndAlso IsLocalFileName(strFiles(j).ToString) Then
+                    If strFiles(j).ToUpper.IndexOf(".TXT") > 0 AndAlso IsLocalFileName(strFiles(j)) Then
                         ifiles = ifiles + 1
                     End If
                 End If
@@ -285,8 +285,8 @@ NotSetFTPDetail:
             Dim ifiles_read As Integer = 0
             For j = 0 To strFiles.Count - 1
 
-                If Not strFiles(j).ToString = "" Then
-                    If strFiles(j).ToString.ToUpper.IndexOf(".TXT") > 0 AndAlso IsLocalFileName(strFiles(j).ToString) Then
+                If Not strFiles(j) = "" Then
+                    If strFiles(j).ToUpper.IndexOf(".TXT") > 0 AndAlso IsLocalFileName(strFiles(j)) Then
                         ifiles_read = ifiles_read + 1
                         WriteLine("Process File " & ifiles_read & " / " & ifiles & " >> " & strFiles(j) & " ... ")
                         createMultiLevelFolder((System.Environment.CurrentDirectory & "\" & strLogFolder & "\" & strFiles(j)).Replace("\", "//").Replace("//", "/"))
